@@ -187,9 +187,6 @@ Public Class MainWindow
             BtnStart.IsEnabled = CBool(ResourceBlob.ReadInt32(652))
         End If
 
-        m_dialog = New SnapshotWindow(m_pass, m_Folder, m_OldSnapFolder, m_KeyFolder, m_IntervalInMinutes, Me.Label6.Content)
-        m_dialog.isDone = CBool(ResourceBlob.ReadInt32(656))
-
         ' Check for registration
         Dim lines() As String = LblMac.Content.ToString.Split(Environment.NewLine)
         Dim ntc As String = ""
@@ -228,6 +225,9 @@ Public Class MainWindow
             End If
 
         Next
+
+        m_dialog = New SnapshotWindow(m_pass, m_Folder, m_OldSnapFolder, m_KeyFolder, m_IntervalInMinutes, Me.Label6.Content)
+        m_dialog.isDone = CBool(ResourceBlob.ReadInt32(656))
 
         If m_AspectsCatName = StringTable.ReadString(268) Then
             If BtnStart.IsEnabled Then

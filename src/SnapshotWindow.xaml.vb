@@ -92,9 +92,9 @@ Partial Public Class SnapshotWindow
 		' written with another password is therefore treated as changed and regenerated without
 		' being moved.
 		If GetEncrypted.Length > 400 Then
-			' Reads the modification-time text from a fixed offset of the decrypted report, so the
-			' header built in GetGraphic must keep its layout. Any mismatch counts as a change.
-			Dim contents As String = GetEncrypted.Substring(72, ModifiedTimePrefix.Length) 'Where the date is stored in the file
+			' Reads the modification-time text from the start of the decrypted report, where
+			' GetGraphic writes it as the first line. Any mismatch counts as a change.
+			Dim contents As String = GetEncrypted.Substring(0, ModifiedTimePrefix.Length) 'Where the date is stored in the file
 			If contents <> ModifiedTimePrefix Then
 
 				' Dropping the separator moves the file out of the folder into its parent under a
@@ -168,7 +168,7 @@ Partial Public Class SnapshotWindow
 		Catch ex As Exception
 			'Something wrong with the adapter
 			MessageBox.Show("Adapter Exception")
-			' isDone stays False on this path.
+			Me.isDone = True
 			Exit Sub
 		End Try
 
@@ -218,8 +218,8 @@ Partial Public Class SnapshotWindow
 			GraphicWidth = 0
 			GraphicHeight = 0
 			Dim i As Integer = 0
-			' HasChanged compares text at a fixed position of the decrypted report, so header
-			' lines must not be added, removed or reordered.
+			' HasChanged compares the start of the decrypted report, so the modification time
+			' must stay the first header line.
 			Dim accumulatePresentation As String = "Modification Time = " & myAspect.ModificationTime.ToString & System.Environment.NewLine
 			accumulatePresentation &= "Object Name = " & myObject.Name & System.Environment.NewLine
 			accumulatePresentation &= "Aspect Name = " & myAspect.Name & System.Environment.NewLine
@@ -358,10 +358,9 @@ Partial Public Class SnapshotWindow
 
 			Dim testPath As String = Me.RepAssystInfo & fileName
 
-			' Opens in append mode. When HasChanged returned True only because the snapshot was
-			' missing or the report did not decrypt, the earlier report was not moved, and this
-			' block is added after it.
-			Dim objWriter As New System.IO.StreamWriter(testPath, True)
+			' Writes the report afresh. When HasChanged returned True only because the snapshot was
+			' missing or the report did not decrypt, the earlier report was not moved and is replaced.
+			Dim objWriter As New System.IO.StreamWriter(testPath, False)
 			Dim cryptoHelp As New Embedded.TripleDesCipher(Me._Password)
 			accumulatePresentation = cryptoHelp.Encrypt(accumulatePresentation)
 			cryptoHelp = Nothing
