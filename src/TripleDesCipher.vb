@@ -27,7 +27,7 @@ Namespace Global.Embedded
         Public Function Decrypt(ByVal text As String) As String
             Dim data As Byte() = Convert.FromBase64String(text.Trim())
             Dim plain As Byte() = m_Des.CreateDecryptor().TransformFinalBlock(data, 0, data.Length)
-            If plain.Length < m_Des.IV.Length OrElse Not plain.Take(m_Des.IV.Length).SequenceEqual(m_Des.IV) Then
+            If Not plain.Take(m_Des.IV.Length).SequenceEqual(m_Des.IV) Then
                 Throw New CryptographicException("The text was not encrypted with this key.")
             End If
             Return Encoding.UTF8.GetString(plain, m_Des.IV.Length, plain.Length - m_Des.IV.Length)
