@@ -111,7 +111,8 @@ Public Class MainWindow
         If Not m_arguments.TryGetValue(StringTable.ReadString(334), m_AspectsCatName) Then
             m_AspectsCatName = StringTable.ReadString(872)
         End If
-        If Not m_arguments.TryGetValue(StringTable.ReadString(366), m_IntervalInMinutes) Then
+        Dim interval As String = ""
+        If Not m_arguments.TryGetValue(StringTable.ReadString(366), interval) OrElse Not Integer.TryParse(interval, m_IntervalInMinutes) Then
             m_IntervalInMinutes = ResourceBlob.ReadInt32(608)
         End If
         If m_IntervalInMinutes < ResourceBlob.ReadInt32(612) Then

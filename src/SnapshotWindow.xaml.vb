@@ -97,11 +97,14 @@ Partial Public Class SnapshotWindow
 			Dim contents As String = GetEncrypted.Substring(0, ModifiedTimePrefix.Length) 'Where the date is stored in the file
 			If contents <> ModifiedTimePrefix Then
 
-				' Dropping the separator moves the file out of the folder into its parent under a
-				' joined name; e.g. "C:\Rep\a.assyst" becomes "C:\Repa.assyst". File.Move throws
-				' if that target already exists, and this call runs outside GetGraphic's Try.
-				File.Move(fullFileName, fullFileName.Replace(RepAssystInfo & "\", RepAssystInfo))
-				File.Move(fullFileNameSS, fullFileNameSS.Replace(RepAssystSnapshot & "\", RepAssystSnapshot))
+				' Keeps the earlier report and snapshot in the folders' archive subfolder, where
+				' StartStop moves the previous run's files, in place of an earlier copy there.
+				Dim oldFileName As String = fullFileName.Replace(RepAssystInfo & "\", RepAssystInfo & Embedded.StringTable.ReadString(222))
+				Dim oldFileNameSS As String = fullFileNameSS.Replace(RepAssystSnapshot & "\", RepAssystSnapshot & Embedded.StringTable.ReadString(222))
+				If File.Exists(oldFileName) Then File.Delete(oldFileName)
+				If File.Exists(oldFileNameSS) Then File.Delete(oldFileNameSS)
+				File.Move(fullFileName, oldFileName)
+				File.Move(fullFileNameSS, oldFileNameSS)
 
 				Return True
 			Else
@@ -199,7 +202,7 @@ Partial Public Class SnapshotWindow
 				ActualZoomFactor = screenWidth / htmlElement.Width
 			End If
 			If htmlElement.Height * ActualZoomFactor > (screenHeight - 150) Then
-				ActualZoomFactor = screenHeight / htmlElement.Height
+				ActualZoomFactor = (screenHeight - 150) / htmlElement.Height
 			End If
 			_contentCanvas.Width = htmlElement.Width * ActualZoomFactor + 4
 
@@ -252,7 +255,8 @@ Partial Public Class SnapshotWindow
 
 			' Each view is selected in turn to list its items, and the view is set back to 0
 			' afterwards. A graphic item that is not a DynamicPropertiesItem throws from the cast
-			' outside the inner Try, which ends in the outer Catch with no report written.
+			' outside the inner Try, which ends in the outer Catch: the error is shown and no
+			' report is written.
 			For j = 0 To htmlElement.NumberOfViews - 1
 				htmlElement.CurrentView = j
 				accumulatePresentation &= System.Environment.NewLine
@@ -372,6 +376,7 @@ Partial Public Class SnapshotWindow
 			objWriter = Nothing
 
 		Catch ex As Exception
+			MessageBox.Show(ex.Message)
 			Me.isDone = True
 		End Try
 
@@ -535,6 +540,7 @@ Partial Public Class SnapshotWindow
 
 		Call CaptureVisual(_contentCanvas)
 		Dim pngEncoder As BitmapEncoder = New PngBitmapEncoder()
+		Dim imageStream As FileStream = Nothing
 		Try
 			Dim fileName As String = myObject.Name & _
 				 "_" & myAspect.Name & _
@@ -553,7 +559,7 @@ Partial Public Class SnapshotWindow
 
 			fileName = RepAssystSnapshot & fileName 'where all the screen shots are held
 
-			Dim imageStream As New FileStream(fileName, FileMode.Create)
+			imageStream = New FileStream(fileName, FileMode.Create)
 			' The contents are PNG-encoded although the name ends in ".xps", the extension
 			' HasChanged checks for.
 			pngEncoder.Frames.Add(BitmapFrame.Create(imageToSave))
@@ -565,11 +571,15 @@ Partial Public Class SnapshotWindow
 
 
 		Catch ex As Exception
-
-
+			' A failed capture or save closes and removes the file it opened, so that no empty or
+			' broken snapshot is left and HasChanged renews this graphic on the next pass.
+			If Not imageStream Is Nothing Then
+				imageStream.Close()
+				File.Delete(imageStream.Name)
+			End If
 		End Try
 
-		' Set even when the capture or save failed, since the Catch above swallows every error.
+		' Set even when the capture or save failed, so the run moves on to the next graphic.
 		Me.isDone = True
 
 	End Sub

@@ -31,7 +31,7 @@ Public Class Special
             graphicsViewerControl.Dispose()
         End If
         elementID = TryCast(reference, IGenericElementId)
-        graphicsViewerControl = New AfwDynamicGraphics.GraphicsViewerControl(systemAccessAdapter, elementID, Nothing)
+        graphicsViewerControl = New AfwDynamicGraphics.GraphicsViewerControl(systemAccessAdapter, elementID, displayMessage)
         reference = Nothing
     End Sub
 End Class
