@@ -30,11 +30,11 @@ Partial Public Class SnapshotWindow
 	Friend _contentCanvas As New Canvas()
 	Dim graphicViewerWidth As Double
 	Dim graphicViewerHeight As Double
-	Dim BrowesrTitle As String = String.Empty
+	Dim BrowserTitle As String = String.Empty
 	Dim GraphicViewer As GraphicsViewerControl
 	Dim captureTimer As DispatcherTimer
-	Dim htmlElement As ABB.xA.ProcessGraphics.Design.Element
-	Dim htmlStorage As ElementStorage
+	Dim graphicElement As ABB.xA.ProcessGraphics.Design.Element
+	Dim graphicStorage As ElementStorage
 	Dim adapter As SystemAccessAdapter
 	Dim aspectItem As IAspect
 	Dim myObject As ABBObject
@@ -42,8 +42,8 @@ Partial Public Class SnapshotWindow
 	Dim SelectedAspectItem As AspectRef
 	Private _Password As String
 	Public isDone As Boolean
-	Dim stgUid As IElementInstanceReference
-	Dim elementUid As IGenericElementId
+	Dim elementReference As IElementInstanceReference
+	Dim elementId As IGenericElementId
 	Dim RepAssystInfo As String
 	Dim RepAssystSnapshot As String
 	Dim RepAssystSettings As String
@@ -87,14 +87,14 @@ Partial Public Class SnapshotWindow
 		If Not File.Exists(fullFileNameSS) Then
 			Return True
 		End If
-		Dim GetEncrypted As String = Decrypt(fullFileName, Me._Password)
+		Dim decryptedReport As String = Decrypt(fullFileName, Me._Password)
 		' A failed decryption returns "Changing Password", which is under 400 characters. A report
 		' written with another password is therefore treated as changed and regenerated without
 		' being moved.
-		If GetEncrypted.Length > 400 Then
+		If decryptedReport.Length > 400 Then
 			' Reads the modification-time text from the start of the decrypted report, where
 			' GetGraphic writes it as the first line. Any mismatch counts as a change.
-			Dim contents As String = GetEncrypted.Substring(0, ModifiedTimePrefix.Length) 'Where the date is stored in the file
+			Dim contents As String = decryptedReport.Substring(0, ModifiedTimePrefix.Length) 'Where the date is stored in the file
 			If contents <> ModifiedTimePrefix Then
 
 				' Keeps the earlier report and snapshot in the folders' archive subfolder, where
@@ -176,17 +176,17 @@ Partial Public Class SnapshotWindow
 		End Try
 
 		Try
-			If Not htmlStorage Is Nothing Then
-				htmlStorage.Dispose()
-				htmlStorage = Nothing
+			If Not graphicStorage Is Nothing Then
+				graphicStorage.Dispose()
+				graphicStorage = Nothing
 			End If
 
-			If Not htmlElement Is Nothing Then
-				htmlElement = Nothing
+			If Not graphicElement Is Nothing Then
+				graphicElement = Nothing
 			End If
 
-			htmlStorage = New ElementStorage(objectManager)
-			htmlElement = htmlStorage.GetElement(aspectItem)
+			graphicStorage = New ElementStorage(objectManager)
+			graphicElement = graphicStorage.GetElement(aspectItem)
 
 
 			Dim screenWidth As Integer = My.Computer.Screen.Bounds.Width
@@ -195,22 +195,22 @@ Partial Public Class SnapshotWindow
 			' Starts at 94 per graphic unit. It is widened so the canvas is at least 300 wide and
 			' narrowed to fit the screen; e.g. width 2 gives 150, and width 30 on a 1920 screen
 			' gives 64.
-			If htmlElement.Width * ActualZoomFactor < 300 Then
-				ActualZoomFactor = 300 / htmlElement.Width
+			If graphicElement.Width * ActualZoomFactor < 300 Then
+				ActualZoomFactor = 300 / graphicElement.Width
 			End If
-			If htmlElement.Width * ActualZoomFactor > screenWidth Then
-				ActualZoomFactor = screenWidth / htmlElement.Width
+			If graphicElement.Width * ActualZoomFactor > screenWidth Then
+				ActualZoomFactor = screenWidth / graphicElement.Width
 			End If
-			If htmlElement.Height * ActualZoomFactor > (screenHeight - 150) Then
-				ActualZoomFactor = (screenHeight - 150) / htmlElement.Height
+			If graphicElement.Height * ActualZoomFactor > (screenHeight - 150) Then
+				ActualZoomFactor = (screenHeight - 150) / graphicElement.Height
 			End If
-			_contentCanvas.Width = htmlElement.Width * ActualZoomFactor + 4
+			_contentCanvas.Width = graphicElement.Width * ActualZoomFactor + 4
 
-			_contentCanvas.Height = htmlElement.Height * ActualZoomFactor + 12
-			graphicViewerWidth = htmlElement.Width * ActualZoomFactor
-			graphicViewerHeight = htmlElement.Height * ActualZoomFactor
-			Me.Height = htmlElement.Height * ActualZoomFactor
-			Me.Width = htmlElement.Width * ActualZoomFactor
+			_contentCanvas.Height = graphicElement.Height * ActualZoomFactor + 12
+			graphicViewerWidth = graphicElement.Width * ActualZoomFactor
+			graphicViewerHeight = graphicElement.Height * ActualZoomFactor
+			Me.Height = graphicElement.Height * ActualZoomFactor
+			Me.Width = graphicElement.Width * ActualZoomFactor
 
 			' After the next line ActualZoomFactor always equals _Precision; e.g. a factor of 94
 			' and a precision of 188 give PageZoomFactor 2 and a reported zoom of 188.
@@ -229,11 +229,11 @@ Partial Public Class SnapshotWindow
 			accumulatePresentation &= "Object ID = " & myObject.id.ToString & System.Environment.NewLine
 			accumulatePresentation &= "Aspect ID = " & myAspect.id.ToString & System.Environment.NewLine
 			accumulatePresentation &= "Aspect Category = " & myAspect.AspectCategory.Name & System.Environment.NewLine
-			accumulatePresentation &= "Name of Assyst = " & htmlElement.GetCustomViewSelection.GetPresentation(True, True, True, True) & System.Environment.NewLine
-			accumulatePresentation &= "Zoom Range = " & htmlElement.PresentationMode.ToString & System.Environment.NewLine
-			accumulatePresentation &= "Last Modified Date = " & htmlElement.ObjectAware.ToString & System.Environment.NewLine
-			accumulatePresentation &= "Graphic Width = " & htmlElement.Width.ToString & System.Environment.NewLine
-			accumulatePresentation &= "Graphic Height = " & htmlElement.Height.ToString & System.Environment.NewLine
+			accumulatePresentation &= "Name of Assyst = " & graphicElement.GetCustomViewSelection.GetPresentation(True, True, True, True) & System.Environment.NewLine
+			accumulatePresentation &= "Zoom Range = " & graphicElement.PresentationMode.ToString & System.Environment.NewLine
+			accumulatePresentation &= "Last Modified Date = " & graphicElement.ObjectAware.ToString & System.Environment.NewLine
+			accumulatePresentation &= "Graphic Width = " & graphicElement.Width.ToString & System.Environment.NewLine
+			accumulatePresentation &= "Graphic Height = " & graphicElement.Height.ToString & System.Environment.NewLine
 			accumulatePresentation &= "Graphic Zoom Factor = " & ActualZoomFactor.ToString & System.Environment.NewLine
 			accumulatePresentation &= "Report Data" & System.Environment.NewLine
 			accumulatePresentation &= "Data Format = " & (1.0).ToString & System.Environment.NewLine
@@ -242,11 +242,11 @@ Partial Public Class SnapshotWindow
 
 			i = 0
 
-			If htmlElement.ExpressionVariables.Count > 0 Then
+			If graphicElement.ExpressionVariables.Count > 0 Then
 				accumulatePresentation &= System.Environment.NewLine
-				While i < htmlElement.ExpressionVariables.Count
-					accumulatePresentation &= "Expression Variable Name=" & htmlElement.ExpressionVariables(i).Name & _
-											  "|value=" & htmlElement.ExpressionVariables(i).Expression.GetPresentation(True, True, True, True) & _
+				While i < graphicElement.ExpressionVariables.Count
+					accumulatePresentation &= "Expression Variable Name=" & graphicElement.ExpressionVariables(i).Name & _
+											  "|value=" & graphicElement.ExpressionVariables(i).Expression.GetPresentation(True, True, True, True) & _
 											  System.Environment.NewLine
 					i += 1
 				End While
@@ -257,29 +257,29 @@ Partial Public Class SnapshotWindow
 			' afterwards. A graphic item that is not a DynamicPropertiesItem throws from the cast
 			' outside the inner Try, which ends in the outer Catch: the error is shown and no
 			' report is written.
-			For j = 0 To htmlElement.NumberOfViews - 1
-				htmlElement.CurrentView = j
+			For j = 0 To graphicElement.NumberOfViews - 1
+				graphicElement.CurrentView = j
 				accumulatePresentation &= System.Environment.NewLine
-				accumulatePresentation &= "View Number - " & htmlElement.CurrentView.ToString & System.Environment.NewLine
+				accumulatePresentation &= "View Number - " & graphicElement.CurrentView.ToString & System.Environment.NewLine
 				i = 0
-				While i < htmlElement.GraphicItems.Count
+				While i < graphicElement.GraphicItems.Count
 					Dim y As Integer = 0
 					Dim beenThere As Boolean = False
-					While y < DirectCast(htmlElement.GraphicItems(i), DynamicPropertiesItem).Properties.Count
-						Dim PropertyName As String = DirectCast(htmlElement.GraphicItems(i), DynamicPropertiesItem).Properties(y).Name
+					While y < DirectCast(graphicElement.GraphicItems(i), DynamicPropertiesItem).Properties.Count
+						Dim PropertyName As String = DirectCast(graphicElement.GraphicItems(i), DynamicPropertiesItem).Properties(y).Name
 						If Not beenThere Then
 							accumulatePresentation &= "   " & System.Environment.NewLine
 							beenThere = True
-							accumulatePresentation &= DirectCast(htmlElement.GraphicItems(i), DynamicPropertiesItem).Name & _
-													  "|Aspect - " & DirectCast(htmlElement.GraphicItems(i), DynamicPropertiesItem).TypeName & _
+							accumulatePresentation &= DirectCast(graphicElement.GraphicItems(i), DynamicPropertiesItem).Name & _
+													  "|Aspect - " & DirectCast(graphicElement.GraphicItems(i), DynamicPropertiesItem).TypeName & _
 													  System.Environment.NewLine
 						End If
 						' A property whose value cannot be presented is left out of the report.
 						' The item's header line is still written once, before its first property.
 						Try
-							accumulatePresentation &= DirectCast(htmlElement.GraphicItems(i), DynamicPropertiesItem).Name & _
+							accumulatePresentation &= DirectCast(graphicElement.GraphicItems(i), DynamicPropertiesItem).Name & _
 													  "|Property Name=" & PropertyName & _
-													  "|value=" & DirectCast(htmlElement.GraphicItems(i), DynamicPropertiesItem).Properties(y).Value.GetPresentation(True, True, True, True) & _
+													  "|value=" & DirectCast(graphicElement.GraphicItems(i), DynamicPropertiesItem).Properties(y).Value.GetPresentation(True, True, True, True) & _
 													  System.Environment.NewLine
 						Catch ex As Exception
 							'Not accepting anything
@@ -289,7 +289,7 @@ Partial Public Class SnapshotWindow
 					i += 1
 				End While
 			Next
-			htmlElement.CurrentView = 0
+			graphicElement.CurrentView = 0
 			accumulatePresentation &= "   " & System.Environment.NewLine
 			accumulatePresentation &= "End Of Variable Values **************************" & System.Environment.NewLine
 			accumulatePresentation &= "Start Of Settings" & System.Environment.NewLine
@@ -301,16 +301,16 @@ Partial Public Class SnapshotWindow
 			Else
 				Dim disp As New Special
 				If (myAspect.AspectCategory.Name = "b052cd9f-7df4-49fe-b41d-6f9bc05d4392") Or (Code = "Faceplate") Or (Code = "Configuration") Or (Code = "Diagnostic") Then
-					disp.GetGraphicsViewerControl(adapter, GraphicViewer, elementUid, New DisplayMessage(AddressOf GenericMessages))
+					disp.GetGraphicsViewerControl(adapter, GraphicViewer, elementId, New DisplayMessage(AddressOf GenericMessages))
 				Else
-					disp.GetGraphicsViewerControl(adapter, GraphicViewer, stgUid, New DisplayMessage(AddressOf GenericMessages))
+					disp.GetGraphicsViewerControl(adapter, GraphicViewer, elementReference, New DisplayMessage(AddressOf GenericMessages))
 				End If
 				disp = Nothing
 			End If
 			If Not (GraphicViewer Is Nothing) Then
 
 
-				If BrowesrTitle = String.Empty Then
+				If BrowserTitle = String.Empty Then
 					GraphicViewer.ActionTopOfTabs()
 					GraphicViewer.SetHost(Me)
 					GraphicViewer.Margin = New Thickness(0)
@@ -353,18 +353,18 @@ Partial Public Class SnapshotWindow
 					graphicViewerHeight += BarHeight
 					graphicViewerWidth += MinimumGraphicWidth
 
-					Call ResizeGraphics()
+					Call StartCaptureTimer()
 
 				Else
 					Me.isDone = True
 				End If
 			End If
 
-			Dim testPath As String = Me.RepAssystInfo & fileName
+			Dim reportPath As String = Me.RepAssystInfo & fileName
 
 			' Writes the report afresh. When HasChanged returned True only because the snapshot was
 			' missing or the report did not decrypt, the earlier report was not moved and is replaced.
-			Dim objWriter As New System.IO.StreamWriter(testPath, False)
+			Dim objWriter As New System.IO.StreamWriter(reportPath, False)
 			Dim cryptoHelp As New Embedded.TripleDesCipher(Me._Password)
 			accumulatePresentation = cryptoHelp.Encrypt(accumulatePresentation)
 			cryptoHelp = Nothing
@@ -382,27 +382,27 @@ Partial Public Class SnapshotWindow
 
 	End Sub
 
-	Public Function Decrypt(ByVal f As String, ByVal password As String) As String
-		Dim objReader As New System.IO.StreamReader(f)
+	Public Function Decrypt(ByVal fileName As String, ByVal password As String) As String
+		Dim objReader As New System.IO.StreamReader(fileName)
 		Dim contents As String
 		contents = objReader.ReadToEnd()
 		objReader.Close()
 		objReader.Dispose()
 		objReader = Nothing
 
-		Dim contents2 As String
+		Dim decryptedContents As String
 		Dim cryptoHelp As New Embedded.TripleDesCipher(password)
 
 		Try
-			contents2 = cryptoHelp.Decrypt(contents)
+			decryptedContents = cryptoHelp.Decrypt(contents)
 		Catch ex As CryptographicException
 			' Marker text for a report that does not decrypt with the current password. Other
 			' errors, such as a missing file, propagate.
-			contents2 = "Changing Password"
+			decryptedContents = "Changing Password"
 		End Try
 
 
-		Return contents2
+		Return decryptedContents
 
 	End Function
 	'Screen page output
@@ -427,7 +427,7 @@ Partial Public Class SnapshotWindow
 					' here, and imageToSave becomes Nothing.
 					GUIControlObject = CType(container.Children(0), AfwDynamicGraphics.GraphicsViewerControl).Context
 					Dim gui As Visual
-					gui = GoT(xpsDoc, container)
+					gui = GetXpsPageVisual(xpsDoc, container)
 
 					imageToSave = GetRenderTargetBitmapFromVisual(gui, graphicViewerWidth, graphicViewerHeight)
 
@@ -499,13 +499,13 @@ Partial Public Class SnapshotWindow
 
 	Public Sub Dispose() Implements IDisposable.Dispose
 
-		If Not Me.htmlStorage Is Nothing Then
-			Me.htmlStorage.Dispose()
-			Me.htmlStorage = Nothing
+		If Not Me.graphicStorage Is Nothing Then
+			Me.graphicStorage.Dispose()
+			Me.graphicStorage = Nothing
 		End If
 
-		If Not Me.htmlElement Is Nothing Then
-			Me.htmlElement = Nothing
+		If Not Me.graphicElement Is Nothing Then
+			Me.graphicElement = Nothing
 		End If
 
 		If Not Me._contentCanvas Is Nothing Then
@@ -584,7 +584,7 @@ Partial Public Class SnapshotWindow
 
 	End Sub
 
-	Private Sub ResizeGraphics()
+	Private Sub StartCaptureTimer()
 		If Not Me.captureTimer Is Nothing Then
 			Me.captureTimer.IsEnabled = False
 			Me.captureTimer.Stop()
@@ -600,7 +600,7 @@ Partial Public Class SnapshotWindow
 
 	Private Sub GenericMessages(ByVal dmType As DisplayMessageType, ByVal url As String, ByVal message As String, ByVal isUrl As Boolean, ByVal isHtml As Boolean)
 	End Sub
-	Private Function GoT(ByVal xpsDoc As XpsDocument, ByVal CurrScreenPage As UIElement) As Visual
+	Private Function GetXpsPageVisual(ByVal xpsDoc As XpsDocument, ByVal CurrScreenPage As UIElement) As Visual
 		Try
 			Dim theChildCount As Integer = _contentCanvas.Children.Count
 
