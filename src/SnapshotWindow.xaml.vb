@@ -318,16 +318,8 @@ Partial Public Class SnapshotWindow
 					GraphicViewer.MaxWidth = graphicViewerWidth
 					GraphicViewer.MaxHeight = graphicViewerHeight
 					GraphicViewer.Background = Brushes.LightGray
-					Dim PropertyEnum As System.Collections.IEnumerator
-
-					PropertyEnum = GraphicViewer.GetLocalValueEnumerator()
-					Dim PropertyValue As Object
-					While PropertyEnum.MoveNext()
-
-						PropertyValue = PropertyEnum.Current
-					End While
 					_contentCanvas.Children.Clear()
-					Dim childIndex As Integer = _contentCanvas.Children.Add(GraphicViewer)
+					_contentCanvas.Children.Add(GraphicViewer)
 					Canvas.SetLeft(GraphicViewer, 2)
 					Canvas.SetTop(GraphicViewer, 2)
 
@@ -337,14 +329,14 @@ Partial Public Class SnapshotWindow
 						thisMessage.Background = Brushes.Transparent
 						thisMessage.Padding = New Thickness(4)
 						thisMessage.FontSize = 24
-						thisMessage.Height = 44
+						thisMessage.Height = BarHeight
 						thisMessage.Foreground = Brushes.Blue
 						thisMessage.Content = "Properly display with " & _Email
 						Canvas.SetLeft(thisMessage, 13)
 						' Sits directly below the graphic, inside the BarHeight strip added to the
 						' capture height.
 						Canvas.SetTop(thisMessage, graphicViewerHeight)
-						childIndex = _contentCanvas.Children.Add(thisMessage)
+						_contentCanvas.Children.Add(thisMessage)
 					End If
 
 
@@ -591,7 +583,7 @@ Partial Public Class SnapshotWindow
 			Me.captureTimer = Nothing
 		End If
 		Me.captureTimer = New DispatcherTimer()
-		AddHandler Me.captureTimer.Tick, AddressOf imageCaptureTimer_Tick                        ' and make timer's interval a small amount like ten or fifty (milliseconds.)
+		AddHandler Me.captureTimer.Tick, AddressOf imageCaptureTimer_Tick
 		' Gives the viewer 100 ms to load and draw before the canvas is captured.
 		Me.captureTimer.Interval = New System.TimeSpan(0, 0, 0, 0, 100)
 		Me.captureTimer.Start()
@@ -602,8 +594,6 @@ Partial Public Class SnapshotWindow
 	End Sub
 	Private Function GetXpsPageVisual(ByVal xpsDoc As XpsDocument, ByVal CurrScreenPage As UIElement) As Visual
 		Try
-			Dim theChildCount As Integer = _contentCanvas.Children.Count
-
 			Dim writer As XpsDocumentWriter = XpsDocument.CreateXpsDocumentWriter(xpsDoc)
 			writer.Write(CurrScreenPage)
 			' Only the first page of the written document is returned.
