@@ -136,8 +136,7 @@ Public Class MainWindow
         m_manager = ObjectManagerFactory.CreateObjectManager(System800xA.GetCurrent())
         Try
             If Not System.IO.Directory.Exists(m_Folder) Then
-                Dim di As System.IO.DirectoryInfo
-                di = System.IO.Directory.CreateDirectory(m_Folder)
+                System.IO.Directory.CreateDirectory(m_Folder)
             End If
 
             If Not System.IO.Directory.Exists(m_OldSnapFolder) Then
@@ -145,18 +144,15 @@ Public Class MainWindow
             End If
 
             If Not System.IO.Directory.Exists(m_KeyFolder) Then
-                Dim di As System.IO.DirectoryInfo
-                di = System.IO.Directory.CreateDirectory(m_KeyFolder)
+                System.IO.Directory.CreateDirectory(m_KeyFolder)
             End If
 
             If Not System.IO.Directory.Exists(m_Folder & StringTable.ReadString(1165)) Then
-                Dim di As System.IO.DirectoryInfo
-                di = System.IO.Directory.CreateDirectory(m_Folder & StringTable.ReadString(1165))
+                System.IO.Directory.CreateDirectory(m_Folder & StringTable.ReadString(1165))
             End If
 
             If Not System.IO.Directory.Exists(m_OldSnapFolder & StringTable.ReadString(1165)) Then
-                Dim di As System.IO.DirectoryInfo
-                di = System.IO.Directory.CreateDirectory(m_OldSnapFolder & StringTable.ReadString(1165))
+                System.IO.Directory.CreateDirectory(m_OldSnapFolder & StringTable.ReadString(1165))
             End If
 
 
@@ -239,7 +235,7 @@ Public Class MainWindow
             End If
         End If
 
-        Dim dentro As Boolean = m_dialog.Activate()
+        m_dialog.Activate()
         m_dialog.Show()
     End Sub
 
@@ -389,7 +385,7 @@ Public Class MainWindow
                 Try
                     System.IO.File.Move(File1, File2)
                 Catch ex As Exception
-                    Dim result As MessageBoxResult = MessageBox.Show(File1 & StringTable.ReadString(233))
+                    MessageBox.Show(File1 & StringTable.ReadString(233))
                 End Try
 
             Next
@@ -403,7 +399,7 @@ Public Class MainWindow
                 Try
                     System.IO.File.Move(File1, File2)
                 Catch ex As Exception
-                    Dim result As MessageBoxResult = MessageBox.Show(File1 & StringTable.ReadString(233))
+                    MessageBox.Show(File1 & StringTable.ReadString(233))
                 End Try
 
             Next
@@ -437,7 +433,6 @@ Public Class MainWindow
 
     Private Function ReadModulePropertiesDS() As Dictionary(Of String, String)
         Dim ret As New Dictionary(Of String, String)
-        Dim argument As String = StringTable.ReadString(277)
         Dim argValue As String = ""
         Dim argv() As String = Environment.GetCommandLineArgs
         For Each arg In argv
@@ -530,8 +525,7 @@ Public Class MainWindow
                 File.Delete(Filedec)
             Next
         Else
-            Dim di As System.IO.DirectoryInfo
-            di = System.IO.Directory.CreateDirectory(m_TmpFolder)
+            System.IO.Directory.CreateDirectory(m_TmpFolder)
         End If
         Dim fE() As String = System.IO.Directory.GetFiles(m_Folder)
 
@@ -546,7 +540,7 @@ Public Class MainWindow
             writer = Nothing
         Next
         Me.Cursor = Nothing
-        Dim result As MessageBoxResult = MessageBox.Show(StringTable.ReadString(516))
+        MessageBox.Show(StringTable.ReadString(516))
     End Sub
 
     Private Sub Window_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles Me.Closing
