@@ -64,11 +64,11 @@ Public Class MainWindow
     Private m_LastKey As String = ""
     Private m_Started As Boolean
     ''' <summary>
-    ''' Directory of the snapshot files
+    ''' Directory of the encrypted report files
     ''' </summary>
     ''' <remarks></remarks>
-    Private m_Folder As String
-    Private m_OldSnapFolder As String
+    Private m_ReportFolder As String
+    Private m_SnapshotFolder As String
     Private m_KeyFolder As String
     ''' <summary>
     ''' Directory where saving decrypted actual snapshot 
@@ -127,32 +127,32 @@ Public Class MainWindow
             Return
         End If
         m_KeyFolder = strModulesPath & StringTable.ReadString(933)
-        m_Folder = strModulesPath & StringTable.ReadString(978)
-        m_OldSnapFolder = strModulesPath & StringTable.ReadString(1033)
+        m_ReportFolder = strModulesPath & StringTable.ReadString(978)
+        m_SnapshotFolder = strModulesPath & StringTable.ReadString(1033)
         m_TmpFolder = strModulesPath & StringTable.ReadString(1096)
         InitializeComponent()
 
         LblMac.Content = ""
         m_manager = ObjectManagerFactory.CreateObjectManager(System800xA.GetCurrent())
         Try
-            If Not System.IO.Directory.Exists(m_Folder) Then
-                System.IO.Directory.CreateDirectory(m_Folder)
+            If Not System.IO.Directory.Exists(m_ReportFolder) Then
+                System.IO.Directory.CreateDirectory(m_ReportFolder)
             End If
 
-            If Not System.IO.Directory.Exists(m_OldSnapFolder) Then
-                System.IO.Directory.CreateDirectory(m_OldSnapFolder)
+            If Not System.IO.Directory.Exists(m_SnapshotFolder) Then
+                System.IO.Directory.CreateDirectory(m_SnapshotFolder)
             End If
 
             If Not System.IO.Directory.Exists(m_KeyFolder) Then
                 System.IO.Directory.CreateDirectory(m_KeyFolder)
             End If
 
-            If Not System.IO.Directory.Exists(m_Folder & StringTable.ReadString(1165)) Then
-                System.IO.Directory.CreateDirectory(m_Folder & StringTable.ReadString(1165))
+            If Not System.IO.Directory.Exists(m_ReportFolder & StringTable.ReadString(1165)) Then
+                System.IO.Directory.CreateDirectory(m_ReportFolder & StringTable.ReadString(1165))
             End If
 
-            If Not System.IO.Directory.Exists(m_OldSnapFolder & StringTable.ReadString(1165)) Then
-                System.IO.Directory.CreateDirectory(m_OldSnapFolder & StringTable.ReadString(1165))
+            If Not System.IO.Directory.Exists(m_SnapshotFolder & StringTable.ReadString(1165)) Then
+                System.IO.Directory.CreateDirectory(m_SnapshotFolder & StringTable.ReadString(1165))
             End If
 
 
@@ -223,7 +223,7 @@ Public Class MainWindow
 
         Next
 
-        m_dialog = New SnapshotWindow(m_pass, m_Folder, m_OldSnapFolder, m_KeyFolder, m_IntervalInMinutes, Me.Label6.Content)
+        m_dialog = New SnapshotWindow(m_pass, m_ReportFolder, m_SnapshotFolder, m_KeyFolder, m_IntervalInMinutes, Me.Label6.Content)
         m_dialog.isDone = CBool(ResourceBlob.ReadInt32(656))
 
         If m_AspectsCatName = StringTable.ReadString(268) Then
@@ -374,32 +374,32 @@ Public Class MainWindow
 
         If Not m_Started Then
             m_Started = CBool(ResourceBlob.ReadInt32(320))
-            Dim fv() As String = System.IO.Directory.GetFiles(m_Folder)
-            For Each File1 In fv
+            Dim reportFiles() As String = System.IO.Directory.GetFiles(m_ReportFolder)
+            For Each filePath In reportFiles
 
-                Dim File2 As String = File1.Replace(m_Folder, m_Folder & StringTable.ReadString(222))
+                Dim archivePath As String = filePath.Replace(m_ReportFolder, m_ReportFolder & StringTable.ReadString(222))
 
-                If System.IO.File.Exists(File2) Then
-                    System.IO.File.Delete(File2)
+                If System.IO.File.Exists(archivePath) Then
+                    System.IO.File.Delete(archivePath)
                 End If
                 Try
-                    System.IO.File.Move(File1, File2)
+                    System.IO.File.Move(filePath, archivePath)
                 Catch ex As Exception
-                    MessageBox.Show(File1 & StringTable.ReadString(233))
+                    MessageBox.Show(filePath & StringTable.ReadString(233))
                 End Try
 
             Next
-            Dim fa() As String = System.IO.Directory.GetFiles(m_OldSnapFolder)
-            For Each File1 In fa
-                Dim File2 As String = File1.Replace(m_OldSnapFolder, m_OldSnapFolder & StringTable.ReadString(222))
+            Dim snapshotFiles() As String = System.IO.Directory.GetFiles(m_SnapshotFolder)
+            For Each filePath In snapshotFiles
+                Dim archivePath As String = filePath.Replace(m_SnapshotFolder, m_SnapshotFolder & StringTable.ReadString(222))
 
-                If System.IO.File.Exists(File2) Then
-                    System.IO.File.Delete(File2)
+                If System.IO.File.Exists(archivePath) Then
+                    System.IO.File.Delete(archivePath)
                 End If
                 Try
-                    System.IO.File.Move(File1, File2)
+                    System.IO.File.Move(filePath, archivePath)
                 Catch ex As Exception
-                    MessageBox.Show(File1 & StringTable.ReadString(233))
+                    MessageBox.Show(filePath & StringTable.ReadString(233))
                 End Try
 
             Next
@@ -456,7 +456,7 @@ Public Class MainWindow
         'This handler is called only when the common language runtime tries to bind to the assembly and fails.
 
         Try
-            Dim Temp1() As String
+            Dim searchDirectories() As String
             Dim strTempAssmbPath As String = ""
             Dim strPremDir As String = ""
 
@@ -469,8 +469,8 @@ Public Class MainWindow
             strPremDir = strTempAssmbPath
             strPremDir = strPremDir.Replace(StringTable.ReadString(438), StringTable.ReadString(471))
 
-            Temp1 = New String() {strPremDir, strTempAssmbPath}
-            For Each strTempDirectory As String In Temp1
+            searchDirectories = New String() {strPremDir, strTempAssmbPath}
+            For Each strTempDirectory As String In searchDirectories
                 Dim filename = strTempDirectory & StringTable.ReadString(504) & assemblyName & StringTable.ReadString(507)
                 If System.IO.File.Exists(filename) Then
                     'Load the assembly from the specified path.
@@ -517,7 +517,7 @@ Public Class MainWindow
 
     Private Sub BtnFileDecrypt_Click(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles BtnFileDecrypt.Click
         Me.Cursor = Cursors.Wait
-        Dim [cDec] As String
+        Dim decryptedText As String
         If Directory.Exists(m_TmpFolder) Then
 
             Dim filesDec = Directory.GetFiles(m_TmpFolder)
@@ -527,14 +527,14 @@ Public Class MainWindow
         Else
             System.IO.Directory.CreateDirectory(m_TmpFolder)
         End If
-        Dim fE() As String = System.IO.Directory.GetFiles(m_Folder)
+        Dim reportFiles() As String = System.IO.Directory.GetFiles(m_ReportFolder)
 
-        For Each File1 In fE
-            [cDec] = m_dialog.Decrypt(File1, m_pass)
+        For Each filePath In reportFiles
+            decryptedText = m_dialog.Decrypt(filePath, m_pass)
             'Write the string to a file.
             Dim writer As System.IO.StreamWriter
-            writer = New System.IO.StreamWriter(m_TmpFolder & File1.Substring(m_Folder.Length), CBool(ResourceBlob.ReadInt32(512)))
-            writer.WriteLine([cDec])
+            writer = New System.IO.StreamWriter(m_TmpFolder & filePath.Substring(m_ReportFolder.Length), CBool(ResourceBlob.ReadInt32(512)))
+            writer.WriteLine(decryptedText)
             writer.Close()
             writer.Dispose()
             writer = Nothing
